@@ -120,17 +120,19 @@ Namespace MicroFour.StrataFrame.Business
 
 		''' <summary>
 		''' Checks the rules of each new or changed row, then inserts the new rows and updates the changed
-		''' ones by their primary key.
+		''' ones by their primary key. Returns False, and writes nothing, when any rule is broken.
 		''' </summary>
 		Public Function Save() As Boolean
 			If _Table Is Nothing Then Return True
 			Dim rows As DataRow() = _Table.Select("", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
 			Dim current As Integer = CurrentRowIndex
+			BrokenRules.Clear()
 			For Each row As DataRow In rows
 				CurrentRowIndex = _Table.Rows.IndexOf(row)
 				RaiseEvent CheckRulesOnCurrentRow(New CheckRulesEventArgs())
 			Next
 			CurrentRowIndex = current
+			If BrokenRules.Count > 0 Then Return False
 
 			Using cn As DbConnection = DataSource.OpenConnection()
 				For Each row As DataRow In rows
@@ -190,6 +192,22 @@ Namespace MicroFour.StrataFrame.Business
 		Protected Sub AddBrokenRuleByKey(ByVal FieldName As String, ByVal ErrorMessageKey As String)
 			BrokenRules.Add(New BrokenRule(CurrentRow, FieldName, Nothing, ErrorMessageKey))
 		End Sub
+
+#End Region
+
+#Region " Field security "
+
+		''' <summary>
+		''' Asks the CheckFieldSecurity handlers about one field and returns the permission as they leave
+		''' it. A field with no permission key is granted; with no one signed in, one with a key is not.
+		''' </summary>
+		Public Function GetFieldPermission(ByVal FieldName As String) As PermissionInfo
+			Dim key As String = Nothing
+			FieldPermissionKeys.TryGetValue(FieldName, key)
+			Dim e As CheckFieldSecurityEventArgsBase = CreateNewFieldSecurityEventArgs(FieldEnums(FieldName), Nothing, key, New PermissionInfo(key Is Nothing))
+			OnCheckFieldSecurity(e)
+			Return e.Permission
+		End Function
 
 #End Region
 
