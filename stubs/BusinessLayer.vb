@@ -14,6 +14,7 @@ Namespace MicroFour.StrataFrame.Business
 	<Serializable()> _
 	Public MustInherit Class BusinessLayer
 		Inherits Component
+		Implements ISerializable, ICustomTypeDescriptor
 
 		Private _Table As DataTable
 
@@ -30,7 +31,17 @@ Namespace MicroFour.StrataFrame.Business
 		Public Sub New()
 		End Sub
 
+		''' <summary>
+		''' Reads back the rows, with their states, and the current row that GetObjectData wrote.
+		''' </summary>
 		Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+			_Table = CType(info.GetValue("Table", GetType(DataTable)), DataTable)
+			CurrentRowIndex = info.GetInt32("CurrentRowIndex")
+		End Sub
+
+		Public Overridable Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializable.GetObjectData
+			info.AddValue("Table", _Table)
+			info.AddValue("CurrentRowIndex", CurrentRowIndex)
 		End Sub
 
 #Region " Table description "
@@ -207,6 +218,61 @@ Namespace MicroFour.StrataFrame.Business
 			Dim e As CheckFieldSecurityEventArgsBase = CreateNewFieldSecurityEventArgs(FieldEnums(FieldName), Nothing, key, New PermissionInfo(key Is Nothing))
 			OnCheckFieldSecurity(e)
 			Return e.Permission
+		End Function
+
+#End Region
+
+#Region " Data binding "
+
+		' Data binding sees the descriptors in PropertyDescriptors as the object's properties; all else
+		' is what TypeDescriptor finds by reflection.
+
+		Private Function GetDescriptors() As PropertyDescriptorCollection Implements ICustomTypeDescriptor.GetProperties
+			Return New PropertyDescriptorCollection(PropertyDescriptors.Values.ToArray())
+		End Function
+
+		Private Function GetDescriptors(ByVal attributes As Attribute()) As PropertyDescriptorCollection Implements ICustomTypeDescriptor.GetProperties
+			Return GetDescriptors()
+		End Function
+
+		Private Function GetPropertyOwner(ByVal pd As PropertyDescriptor) As Object Implements ICustomTypeDescriptor.GetPropertyOwner
+			Return Me
+		End Function
+
+		Private Function GetAttributes() As AttributeCollection Implements ICustomTypeDescriptor.GetAttributes
+			Return TypeDescriptor.GetAttributes(Me, True)
+		End Function
+
+		Private Function GetClassName() As String Implements ICustomTypeDescriptor.GetClassName
+			Return TypeDescriptor.GetClassName(Me, True)
+		End Function
+
+		Private Function GetComponentName() As String Implements ICustomTypeDescriptor.GetComponentName
+			Return TypeDescriptor.GetComponentName(Me, True)
+		End Function
+
+		Private Function GetConverter() As TypeConverter Implements ICustomTypeDescriptor.GetConverter
+			Return TypeDescriptor.GetConverter(Me, True)
+		End Function
+
+		Private Function GetDefaultEvent() As EventDescriptor Implements ICustomTypeDescriptor.GetDefaultEvent
+			Return TypeDescriptor.GetDefaultEvent(Me, True)
+		End Function
+
+		Private Function GetDefaultProperty() As PropertyDescriptor Implements ICustomTypeDescriptor.GetDefaultProperty
+			Return TypeDescriptor.GetDefaultProperty(Me, True)
+		End Function
+
+		Private Function GetEditor(ByVal editorBaseType As Type) As Object Implements ICustomTypeDescriptor.GetEditor
+			Return TypeDescriptor.GetEditor(Me, editorBaseType, True)
+		End Function
+
+		Private Function GetEvents() As EventDescriptorCollection Implements ICustomTypeDescriptor.GetEvents
+			Return TypeDescriptor.GetEvents(Me, True)
+		End Function
+
+		Private Function GetEvents(ByVal attributes As Attribute()) As EventDescriptorCollection Implements ICustomTypeDescriptor.GetEvents
+			Return TypeDescriptor.GetEvents(Me, attributes, True)
 		End Function
 
 #End Region
