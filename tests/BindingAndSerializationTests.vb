@@ -2,7 +2,6 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports MicroFour.StrataFrame.DataAccess
 Imports RowGuidSample
 Imports Xunit
 
@@ -53,16 +52,9 @@ Public Class BindingAndSerializationTests
 		Assert.NotEqual(bo.my_pk, copy.my_pk)
 		Dim added As Guid = copy.my_pk
 
-		DataSource.Factory = Npgsql.NpgsqlFactory.Instance
-		DataSource.ConnectionString = Environment.GetEnvironmentVariable("ROWGUIDSAMPLE_DB")
+		GuidTestBOTests.UseDatabase()
 		Assert.True(copy.Save())
-		Dim saved As New GuidTestBO()
-		saved.FillAll()
-		Dim keys As New List(Of Guid)
-		For i As Integer = 0 To saved.Count - 1
-			saved.CurrentRowIndex = i
-			keys.Add(saved.my_pk)
-		Next
+		Dim keys As ICollection(Of Guid) = GuidTestBOTests.ReadTable().Keys
 		Assert.Contains(added, keys)
 		Assert.Contains(bo.my_pk, keys)
 	End Sub

@@ -9,6 +9,13 @@ Public Class GuidTestBOTests
 	Private Shared ReadOnly ConnectionString As String = Environment.GetEnvironmentVariable("ROWGUIDSAMPLE_DB")
 
 	Public Sub New()
+		UseDatabase()
+	End Sub
+
+	''' <summary>
+	''' Points every business object at the test database.
+	''' </summary>
+	Friend Shared Sub UseDatabase()
 		DataSource.Factory = NpgsqlFactory.Instance
 		DataSource.ConnectionString = ConnectionString
 	End Sub
@@ -16,7 +23,7 @@ Public Class GuidTestBOTests
 	''' <summary>
 	''' Reads every row of GuidTest straight from the database.
 	''' </summary>
-	Private Shared Function ReadTable() As Dictionary(Of Guid, String)
+	Friend Shared Function ReadTable() As Dictionary(Of Guid, String)
 		Dim rows As New Dictionary(Of Guid, String)
 		Using cn As New NpgsqlConnection(ConnectionString), cmd As New NpgsqlCommand("SELECT my_pk, my_Name FROM GuidTest", cn)
 			cn.Open()

@@ -1,5 +1,4 @@
 ' Broken rules and field security through GuidTestBO; Save runs against ROWGUIDSAMPLE_DB.
-Imports MicroFour.StrataFrame.DataAccess
 Imports RowGuidSample
 Imports RowGuidSample.GuidTestBO
 Imports Xunit
@@ -24,8 +23,7 @@ Public Class RulesAndSecurityTests
 
 	<Fact>
 	Public Sub BrokenRuleMakesSaveWriteNothing()
-		DataSource.Factory = Npgsql.NpgsqlFactory.Instance
-		DataSource.ConnectionString = Environment.GetEnvironmentVariable("ROWGUIDSAMPLE_DB")
+		GuidTestBOTests.UseDatabase()
 		Dim bo As New RuledBO()
 		bo.Add()
 		Dim key As Guid = bo.my_pk
@@ -41,12 +39,7 @@ Public Class RulesAndSecurityTests
 		Assert.Same(bo.CurrentRow, bo.BrokenRules(1).Row)
 		Assert.Equal(DataRowState.Added, bo.CurrentRow.RowState)
 
-		Dim copy As New GuidTestBO()
-		copy.FillAll()
-		For i As Integer = 0 To copy.Count - 1
-			copy.CurrentRowIndex = i
-			Assert.NotEqual(key, copy.my_pk)
-		Next
+		Assert.DoesNotContain(key, GuidTestBOTests.ReadTable().Keys)
 	End Sub
 
 	<Fact>
