@@ -394,8 +394,8 @@ Public Property my_Name() As String
 		_FieldLengths.Add("my_Name", 250)
 
 		_FieldNativeDbTypes = New Dictionary(Of String, Integer)(2)
-		_FieldNativeDbTypes.Add("my_pk", 14)
-		_FieldNativeDbTypes.Add("my_Name", 22)
+		_FieldNativeDbTypes.Add("my_pk", SqlDbType.UniqueIdentifier)
+		_FieldNativeDbTypes.Add("my_Name", SqlDbType.VarChar)
 
 
 		' The map is left empty, so no field carries a permission key.
